@@ -14,6 +14,7 @@ Public Interface ITransferOutputOptions
     Property OutputBomMode As eOutputBomMode
 
     Property DeleteExistingFiles As Boolean
+    Property ShowReadyMessage As Boolean
 
     ''' <summary>
     ''' The members have no explicit values, so they are 0, 1 and 2 in declaration order.

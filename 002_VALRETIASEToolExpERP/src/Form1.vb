@@ -74,6 +74,16 @@ Partial Public Class Form1
 
     End Sub
 
+    ''' <summary>
+    ''' OK and Cancel only hide the form; when it is shown again, its document info is read anew.
+    ''' </summary>
+    Private Sub Form1_VisibleChanged(ByVal sender As Object, ByVal e As EventArgs)
+        If Visible AndAlso Not _FormDataLoaded Then
+            FillFormInfo()
+            _FormDataLoaded = True
+        End If
+    End Sub
+
     Private Sub Form1_FormClosing(ByVal sender As Object, ByVal e As FormClosingEventArgs) Handles MyBase.FormClosing
 
         ' OK and Cancel only hide the form. This also keeps the position when the form is really

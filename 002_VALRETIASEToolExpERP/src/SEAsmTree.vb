@@ -483,7 +483,7 @@ Friend Class SEAsmTree
    ''' Nothing is accepted so callers can release objects that may never have been fetched.
    ''' </summary>
    Private Sub ReleaseCOM(ByVal this As Object)
-      If Not this Is Nothing Then
+      If Not this Is Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(this) Then
          System.Runtime.InteropServices.Marshal.ReleaseComObject(this)
       End If
    End Sub

@@ -1,0 +1,57 @@
+''' <summary>SEModelParser and SETransferElement on stand-in models.</summary>
+Public Class ParserTests
+
+    <Fact>
+    Public Sub Assembly_GivesElementsBomQuantitiesAndNodeValues()
+        Dim opts As TransferOptions = Options(
+            {Fld("NODE", "id"), Fld("NODE", "rev"), Fld("FILE", "name"), Fld("CPROP", "Finish"), Fld("MAT", "name"),
+             Fld("MAT", "thickness"), Fld("MAT", "smplate"), Fld("CONST", "", "", "X")},
+            {Fld("PARENT", "id"), Fld("BL", "id"), Fld("BL", "quantity"), Fld("BL", "uom", "uom", "pcs"),
+             Fld("BL.PROP", "Revision"), Fld("PARENT.FILE", "name")})
+        Dim parser As SEModelParser = Parse(opts, SampleAssembly(NewFolder()))
+
+        Assert.Equal({"A-100", "P-1", "P-2", "P-3", "S-1"}, parser.ElementList.Select(Function(e) e.ID).OrderBy(Function(id) id))
+        Assert.Equal({"A-100", "S-1"}, parser.UniqueAsmElementList.Select(Function(e) e.ID))
+        Assert.Equal("B", Element(parser, "A-100").Rev)
+        Assert.Equal({"A-100", "B", "top.asm", "", "", "", "", "X"}, NodeValues(parser, "A-100"))
+        Assert.Equal({"P-1", "0", "bolt.par", "zinc", "Steel", "", "", "X"}, NodeValues(parser, "P-1"))
+        Assert.Equal({"P-2", "1", "plate.psm", "", "Alu", "1.5", "Alu 1.5", "X"}, NodeValues(parser, "P-2"))
+        Assert.Equal({"A-100|S-1|1|pcs|A|top.asm", "A-100|P-1|1|pcs|0|top.asm", "A-100|P-2|1|pcs|1|top.asm", "A-100|P-3|2.5|l|0|top.asm"},
+                     BomLines(parser, "A-100"))
+        Assert.Equal({"S-1|P-1|2|pcs|0|sub.asm"}, BomLines(parser, "S-1"))
+        Assert.True(String.IsNullOrEmpty(parser.ErrText), parser.ErrText)
+    End Sub
+
+    <Fact>
+    Public Sub FormatRules_DoubleDateUomTranslateAndUnknownType()
+        Dim file As String = WriteModel(NewFolder(), "p.par", "P-9", "0", "Custom.Weight=12.5", "Custom.Finish=zinc",
+                                        "SummaryInformation.Creation Date=2024-03-05")
+        Dim opts As TransferOptions = Options(
+            {Fld("CPROP", "Weight", "double"), Fld("CPROP", "Weight", "Double", "0.00"), Fld("PROP", "CreationDate", "date"),
+             Fld("PROP", "CreationDate", "date", "dd.MM.yyyy"), Fld("CPROP", "Unit", "uom", "pcs"), Fld("CPROP", "Finish", "uom", "pcs"),
+             Fld("CPROP", "Finish", "translate", "zinc=ZN;paint=PT"), Fld("FILE", "namewithoutextension", "TRANSLATE", "zinc=ZN"),
+             Fld("NODE", "id", "", "ART-{0}"), Fld("CPROP", "Finish", "bogus")})
+        Dim parser As SEModelParser = Parse(opts, file)
+
+        Assert.Equal({"12.5", "12.50", "20240305", "05.03.2024", "pcs", "zinc", "ZN", "p", "ART-P-9", ""}, NodeValues(parser, "P-9"))
+        Assert.Contains("bogus", CType(Element(parser, "P-9"), SETransferElement).ErrorText)
+    End Sub
+
+    <Fact>
+    Public Sub UnknownSourceName_EndsInErrText()
+        Dim parser As SEModelParser = Parse(Options({Fld("FILE", "nosuchname")}), WriteModel(NewFolder(), "p.par", "P-9", "0"))
+
+        Assert.Equal({""}, NodeValues(parser, "P-9"))
+        Assert.Contains("nosuchname", parser.ErrText)
+    End Sub
+
+    <Fact>
+    Public Sub MissingReferencedFile_EndsInErrText()
+        Dim file As String = WriteModel(NewFolder(), "top.asm", "A-1", "0", "Occurrence=gone.par")
+
+        Dim parser As SEModelParser = Parse(Options({Fld("NODE", "id")}), file, ExpectOk:=False)
+
+        Assert.Contains("gone.par", parser.ErrText)
+    End Sub
+
+End Class
