@@ -30,6 +30,7 @@ Partial Public Class Form1
         MyTCommandInfo.Parent.GetCurrentLocation(Me, MyTCommandInfo.DialogFloating, _
                                                  VALRETIATool.MyOptions.PrivateConfig.ToolForm1Left, _
                                                  VALRETIATool.MyOptions.PrivateConfig.ToolForm1Top)
+        VALRETIATool.ExportActiveDocument()
         ' Hides the form
         Me.Hide()
         ' Tell Solid Edge to terminate the command
@@ -37,7 +38,7 @@ Partial Public Class Form1
     End Sub
 
     ''' <summary>
-    ''' Runs the same steps as OK_Click. The Esc key also lands here, because BtnCancel is the
+    ''' Runs the same steps as OK_Click but exports nothing. The Esc key also lands here, because BtnCancel is the
     ''' form's CancelButton.
     ''' </summary>
     Private Sub Cancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) _

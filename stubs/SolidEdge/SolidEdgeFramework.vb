@@ -20,6 +20,13 @@ Namespace SolidEdgeFramework_VALRETIA
         igSheetMetalDocument = 4
     End Enum
 
+    ''' <summary>What the host calls on an add-in: connect, run a command, disconnect.</summary>
+    Public Interface ISolidEdgeAddIn
+        Sub OnConnection(ByVal Application As Application)
+        Sub OnCommand(ByVal CommandID As Integer)
+        Sub OnDisconnection()
+    End Interface
+
     ''' <summary>The host application: one document object per path, and the active document.</summary>
     Public Class Application
         Private ReadOnly _Documents As New Dictionary(Of String, SolidEdgeDocument)(StringComparer.OrdinalIgnoreCase)
