@@ -45,13 +45,31 @@ Public Class ParserTests
         Assert.Contains("nosuchname", parser.ErrText)
     End Sub
 
-    <Fact>
-    Public Sub MissingReferencedFile_EndsInErrText()
-        Dim file As String = WriteModel(NewFolder(), "top.asm", "A-1", "0", "Occurrence=gone.par")
+    <Theory>
+    <InlineData("gone.par")>
+    <InlineData("gone.asm")>
+    Public Sub MissingReferencedFile_EndsInErrText(ByVal Missing As String)
+        Dim file As String = WriteModel(NewFolder(), "top.asm", "A-1", "0", "Occurrence=" & Missing)
 
         Dim parser As SEModelParser = Parse(Options({Fld("NODE", "id")}), file, ExpectOk:=False)
 
-        Assert.Contains("gone.par", parser.ErrText)
+        Assert.Contains(Missing, parser.ErrText)
+    End Sub
+
+    <Fact>
+    Public Sub SubassemblyLeftOutOfBom_IsNotWalked()
+        Dim folder As String = NewFolder()
+        WriteModel(folder, "motor.asm", "M-1", "0", "Occurrence=rotor.par")
+        WriteModel(folder, "rotor.par", "R-1", "0")
+        WriteModel(folder, "impeller.par", "P-1", "0")
+        WriteModel(folder, "bracket.psm", "P-2", "0")
+        Dim file As String = WriteModel(folder, "top.asm", "T-2", "0", "Occurrence=impeller.par", "Occurrence=motor.asm;NoBom", "Occurrence=bracket.psm")
+
+        Dim parser As SEModelParser = Parse(Options({Fld("NODE", "id")}, {Fld("BL", "id")}), file)
+
+        Assert.Equal({"P-1", "P-2", "T-2"}, parser.ElementList.Select(Function(e) e.ID).OrderBy(Function(id) id))
+        Assert.Equal({"P-1", "P-2"}, BomLines(parser, "T-2"))
+        Assert.True(String.IsNullOrEmpty(parser.ErrText), parser.ErrText)
     End Sub
 
 End Class

@@ -232,8 +232,8 @@ Friend Class SEAsmTree
                   Next
                End If
                '
-               'Dive deeper unless this is a copy, then skip it
-               If Ok And (_MaxLevel = 0 Or Level < _MaxLevel) Then
+               'Dive deeper unless this is a copy, left out of the BOM or not loaded, then skip it
+               If Ok And (_MaxLevel = 0 Or Level < _MaxLevel) AndAlso NextOccInfo IsNot Nothing AndAlso NextOccInfo.OccElement.IsValid Then
                   'The next ok status is the result of processing the contents of the assembly
                   If UniqueAssembliesTopDown And NodeFirstFound Then _UniqueAsmTopDownList.Add(NextOccInfo)
                   ' FollowOccurrences opens each subassembly's own document and walks its
