@@ -72,4 +72,16 @@ Public Class ParserTests
         Assert.True(String.IsNullOrEmpty(parser.ErrText), parser.ErrText)
     End Sub
 
+    <Fact>
+    Public Sub StandardPropertyNotInModel_ReadsEmpty()
+        Dim file As String = Path.Combine(NewFolder(), "p.par")
+        IO.File.WriteAllLines(file, {"ProjectInformation.Document Number=P-7"})
+
+        Dim parser As SEModelParser = Parse(Options({Fld("PROP", "Author")}), file)
+
+        Assert.Equal("", Element(parser, "P-7").Rev)
+        Assert.Equal({""}, NodeValues(parser, "P-7"))
+        Assert.True(String.IsNullOrEmpty(parser.ErrText), parser.ErrText)
+    End Sub
+
 End Class

@@ -2,6 +2,7 @@
 ' members the add-in calls, and reads each document from a plain text model file of its own:
 '   # comment
 '   Set.Property=value         a property (custom properties in set "Custom")
+'                              (the standard properties read as "" until set)
 '   Material=name              material name
 '   Thickness=metres           sheet thickness (invariant number)
 '   Gage=name                  sheet-metal gage
@@ -170,6 +171,22 @@ Namespace SolidEdgeFramework_VALRETIA
 
     Public Class PropertySets
         Private ReadOnly _Sets As New Dictionary(Of String, Properties)(StringComparer.OrdinalIgnoreCase)
+
+        ''' <summary>The standard sets and properties every document holds, empty until the model file sets them.</summary>
+        Private Shared ReadOnly StandardProperties As New Dictionary(Of String, String()) From {
+            {"SummaryInformation", {"Title", "Subject", "Author", "Keywords", "Comments", "Last Author", "Creation Date"}},
+            {"DocumentSummaryInformation", {"Category", "Manager", "Company"}},
+            {"ExtendedSummaryInformation", {"Status", "Username", "DocumentID", "Hardware"}},
+            {"MechanicalModeling", {"Material"}},
+            {"ProjectInformation", {"Document Number", "Revision", "Project Name"}}}
+
+        Friend Sub New()
+            For Each standardSet As KeyValuePair(Of String, String()) In StandardProperties
+                For Each propName As String In standardSet.Value
+                    Add(standardSet.Key, propName, "")
+                Next
+            Next
+        End Sub
 
         ''' <summary>A missing set throws, as the host does.</summary>
         Default Public ReadOnly Property Item(ByVal Name As String) As Properties
