@@ -20,6 +20,10 @@ Public Class ParserTests
                      BomLines(parser, "A-100"))
         Assert.Equal({"S-1|P-1|2|pcs|0|sub.asm"}, BomLines(parser, "S-1"))
         Assert.True(String.IsNullOrEmpty(parser.ErrText), parser.ErrText)
+
+        ' A second read adds the top element again, which fails and is reported.
+        Assert.False(parser.ReadInputItems())
+        Assert.False(String.IsNullOrEmpty(parser.ErrText))
     End Sub
 
     <Fact>
@@ -70,6 +74,13 @@ Public Class ParserTests
         Assert.Equal({"P-1", "P-2", "T-2"}, parser.ElementList.Select(Function(e) e.ID).OrderBy(Function(id) id))
         Assert.Equal({"P-1", "P-2"}, BomLines(parser, "T-2"))
         Assert.True(String.IsNullOrEmpty(parser.ErrText), parser.ErrText)
+
+        ' Walked twice, bottom-up: the unique list holds the top once and no left-out subassembly.
+        Dim tree As New SEAsmTree With {.FollowOccurrences = True, .UniqueAssembliesTopDown = False}
+        Dim top = CType(New SolidEdgeFramework_VALRETIA.Application().OpenDocument(file), SolidEdgeAssembly_VALRETIA.AssemblyDocument)
+        tree.TraverseOccurrenceTree(top)
+        tree.TraverseOccurrenceTree(top)
+        Assert.Equal({file}, tree.UniqueAsmNodes.Select(Function(n) n.OccElement.OccFullFileName))
     End Sub
 
     <Fact>

@@ -146,6 +146,7 @@ Friend Class SEAsmTree
       Const Level As Integer = 0
       Dim ParentPath As String = ""
       _NodeDict.Clear()
+      _UniqueAsmTopDownList.Clear()
       _AsmOccCount = 0
       _LeafOccCount = 0
       _AsmTotalOccCount = 0
@@ -270,7 +271,7 @@ Friend Class SEAsmTree
                      If Not Ok Then Exit For
                   Next
                End If
-               If Not UniqueAssembliesTopDown And NodeFirstFound Then _UniqueAsmTopDownList.Add(NextOccInfo)
+               If Not UniqueAssembliesTopDown And NodeFirstFound AndAlso NextOccInfo IsNot Nothing Then _UniqueAsmTopDownList.Add(NextOccInfo)
             End If
          Else
             '

@@ -216,10 +216,12 @@ Public Class SEModelParser
             End If
 
         Catch ex As Exception
+            ' An exception leaves the lists incomplete, so it fails the read; an error recorded
+            ' before it keeps its text.
+            hasError = True
+            If ErrText = "" Then ErrText = ex.Message
         End Try
 
-        ' The Catch does not set hasError, so the result reflects only errors recorded before
-        ' an exception.
         Return Not hasError
     End Function
 
@@ -388,17 +390,19 @@ Public Class SEModelParser
         FieldValues = New List(Of ITransferOptions.TransferFieldData)
         ' TransferElement is set in ReadInputItems, so this needs that pass to have run.
         logger.Debug(String.Format("Read data from {0}, {1} fields", LineOccInfo.OccElement.TransferElement.ID, _TrOptions.StructureFields.Count))
-        ' An exception ends the line early; the list keeps only the fields read before it.
-        Try
-            For Each fld As ITransferOptions.TransferField In _TrOptions.StructureFields
-                Dim fldData = New ITransferOptions.TransferFieldData With {.FieldID = fld.FieldID}
-                Dim fldDat As ITransferOptions.TransferFieldData = fldData
+        ' An exception in one field keeps that field's entry and its text, so the line keeps one
+        ' entry per structure field.
+        For Each fld As ITransferOptions.TransferField In _TrOptions.StructureFields
+            Dim fldData = New ITransferOptions.TransferFieldData With {.FieldID = fld.FieldID}
+            Dim fldDat As ITransferOptions.TransferFieldData = fldData
+            Try
                 LineOccInfo.OccElement.TransferElement.GetStructureValue(LineOccInfo, fld, FormatProvider, fldDat)
                 ' move error text 
                 If ErrText = "" Then ErrText = LineOccInfo.OccElement.TransferElement.ErrorText
-                FieldValues.Add(fldDat)
-            Next
-        Catch ex As Exception
-        End Try
+            Catch ex As Exception
+                If ErrText = "" Then ErrText = ex.Message
+            End Try
+            FieldValues.Add(fldDat)
+        Next
     End Sub
 End Class
