@@ -43,10 +43,13 @@ Public Class ParserTests
 
     <Fact>
     Public Sub UnknownSourceName_EndsInErrText()
-        Dim parser As SEModelParser = Parse(Options({Fld("FILE", "nosuchname")}), WriteModel(NewFolder(), "p.par", "P-9", "0"))
+        Dim opts As TransferOptions = Options({Fld("FILE", "nosuchname")})
+        opts.IDFields(1) = Fld("PROP", "NoSuchRevision")
+        Dim parser As SEModelParser = Parse(opts, WriteModel(NewFolder(), "p.par", "P-9", "0"))
 
         Assert.Equal({""}, NodeValues(parser, "P-9"))
         Assert.Contains("nosuchname", parser.ErrText)
+        Assert.Equal("", Element(parser, "P-9").Rev)
     End Sub
 
     <Theory>

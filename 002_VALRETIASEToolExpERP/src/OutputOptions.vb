@@ -196,6 +196,7 @@ End Class
                         ' The exception message fills the {0} placeholder in both the localized
                         ' and the default text.
                         _GlobalPrefsError = LocalText("Preferences.DataError", "Error in data: {0}", ex.Message)
+                        _GlobalPrefFound = False
                         logger.Fatal(_GlobalPrefsError)
                     End Try
                 Else

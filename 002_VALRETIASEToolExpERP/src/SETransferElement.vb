@@ -247,9 +247,10 @@ Public Class SETransferElement
         Dim FieldData As VALRETIA.Framework.Interfaces.ITransferOptions.TransferFieldData = Nothing
         FieldData = New VALRETIA.Framework.Interfaces.ITransferOptions.TransferFieldData
         ' IDFields(0) fills ID and IDFields(1) fills Rev, so the options must hold at least two ID
-        ' fields. The same FieldData object is reused for both reads.
+        ' fields. Each read gets its own FieldData, so a failed Rev read leaves Rev empty.
         GetElementValue(TrOptions.IDFields(0), FormatProvider, FieldData)
         ID = FieldData.OutValue
+        FieldData = New VALRETIA.Framework.Interfaces.ITransferOptions.TransferFieldData
         GetElementValue(TrOptions.IDFields(1), FormatProvider, FieldData)
         Rev = FieldData.OutValue
     End Sub
@@ -294,6 +295,7 @@ Public Class SETransferElement
                         matTable.GetCurrentGageName(_ModelDoc, MSTemplate)
                         FieldData.InValue = MSTemplate
                     Catch ex As Exception
+                    Finally
                         ToolBase.ReleaseCOM(matTable)
                     End Try
                 End If
