@@ -46,10 +46,10 @@ Imports VALRETIA.Framework.Config
     Public Sub New()
         ShowReadyMessage = True
         TargetPath = "c:\temp\ERP"
-        OutputGeneralMode = 2               'eOutputMode.eOUT_NODEBOM
+        OutputGeneralMode = Interfaces.ITransferOutputOptions.eOutputMode.SeparateNodesAndBOM
         OutputEncoding = "UTF-8"
-        OutputNodesMode = 1                 'eOutputNodeMode.eOUT_NODE_DETAN
-        OutputBomMode = 1                   'eOutputBomMode.eOUT_BOM_DETAN
+        OutputNodesMode = Interfaces.ITransferOutputOptions.eOutputNodeMode.SeparateEachElement
+        OutputBomMode = Interfaces.ITransferOutputOptions.eOutputBomMode.SeparateEachBomLevel
         NodeSectionName = ""
         BomSectionName = ""
         NodeFieldSeparator = "|"
@@ -236,8 +236,8 @@ End Class
                 End If
 
                 ' Element fields are always required. Structure fields are required in every
-                ' output mode except 0.
-                If _GlobalOutputConfig.OutputGeneralMode <> 0 Then
+                ' output mode except OnlyNodes.
+                If _GlobalOutputConfig.OutputGeneralMode <> Interfaces.ITransferOutputOptions.eOutputMode.OnlyNodes Then
                     If .StructureFields.Count = 0 Then
                         _GlobalPrefsError = String.Format("No Structure fields defined ")
                         Return False
