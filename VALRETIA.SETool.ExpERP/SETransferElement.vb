@@ -108,7 +108,7 @@ Public Class SETransferElement
         Try
             ' SourceElement is compared in upper case, so "prop" and "PROP" select the same
             ' reader.
-            Select Case DirectCast(Field, VALRETIA.Framework.Interfaces.ITransferOptions.SourceField).SourceElement.ToUpper
+            Select Case Field.SourceElement.ToUpper
                 Case "NODE"
                     GetElementNodeValue(Field, FormatProvider, FieldData)
                 Case "FILE"
@@ -130,7 +130,7 @@ Public Class SETransferElement
                 Case "CONSTANT", "CONST"
                     FieldData.OutValue = Field.TargetFormat
                 Case Else
-                    logger.Warn("Unknown source element: " & DirectCast(Field, VALRETIA.Framework.Interfaces.ITransferOptions.SourceField).SourceElement)
+                    logger.Warn("Unknown source element: " & Field.SourceElement)
             End Select
         Catch ex As Exception
             ' Every failure below, including the NotImplementedException thrown for unknown names,
@@ -146,7 +146,7 @@ Public Class SETransferElement
     ''' </summary>
     Public Sub GetStructureValue(ByVal BLOccInfo As OccInfo, ByVal Field As VALRETIA.Framework.Interfaces.ITransferOptions.TransferField, ByVal FormatProvider As CultureInfo, ByVal FieldData As VALRETIA.Framework.Interfaces.ITransferOptions.TransferFieldData)
         Try
-            Select Case DirectCast(Field, VALRETIA.Framework.Interfaces.ITransferOptions.SourceField).SourceElement.ToUpper()
+            Select Case Field.SourceElement.ToUpper()
                 Case "BL"
                     GetBomLineValue(BLOccInfo, Field, FormatProvider, FieldData)
                 Case "PARENT"
@@ -156,22 +156,22 @@ Public Class SETransferElement
                 Case Else
                     ' Prefixed forms read document values of another element. Only PROP, CPROP and
                     ' FILE are allowed after the prefix.
-                    If DirectCast(Field, VALRETIA.Framework.Interfaces.ITransferOptions.SourceField).SourceElement.ToUpper().StartsWith("BL.") Or DirectCast(Field, VALRETIA.Framework.Interfaces.ITransferOptions.SourceField).SourceElement.ToUpper().StartsWith("PARENT.") Then
+                    If Field.SourceElement.ToUpper().StartsWith("BL.") Or Field.SourceElement.ToUpper().StartsWith("PARENT.") Then
                         Dim ElObj As SETransferElement = Nothing
-                        If DirectCast(Field, VALRETIA.Framework.Interfaces.ITransferOptions.SourceField).SourceElement.ToUpper().StartsWith("BL") Then
+                        If Field.SourceElement.ToUpper().StartsWith("BL") Then
                             ElObj = BLOccInfo.OccElement.TransferElement
-                        ElseIf DirectCast(Field, VALRETIA.Framework.Interfaces.ITransferOptions.SourceField).SourceElement.ToUpper().StartsWith("PARENT") Then
+                        ElseIf Field.SourceElement.ToUpper().StartsWith("PARENT") Then
                             ElObj = BLOccInfo.Parent.OccElement.TransferElement
                         End If
                         If ElObj IsNot Nothing Then
                             ' Strips everything up to the first dot, so "BL.CPROP" becomes
                             ' "CPROP", and reads it from the occurrence's own element or the
                             ' parent's element instead of this one.
-                            Dim subEle As String = DirectCast(Field, VALRETIA.Framework.Interfaces.ITransferOptions.SourceField).SourceElement.Substring(DirectCast(Field, VALRETIA.Framework.Interfaces.ITransferOptions.SourceField).SourceElement.IndexOf("."c) + 1).ToUpper
+                            Dim subEle As String = Field.SourceElement.Substring(Field.SourceElement.IndexOf("."c) + 1).ToUpper
                             ' Works on a copy of the field so the caller's SourceElement keeps its
                             ' "BL."/"PARENT." prefix for the next occurrence.
-                            Dim FieldEl As VALRETIA.Framework.Interfaces.ITransferOptions.TransferField = New VALRETIA.Framework.Interfaces.ITransferOptions.TransferField(DirectCast(Field, VALRETIA.Framework.Interfaces.ITransferOptions.SourceField))
-                            DirectCast(FieldEl, VALRETIA.Framework.Interfaces.ITransferOptions.SourceField).SourceElement = subEle
+                            Dim FieldEl As VALRETIA.Framework.Interfaces.ITransferOptions.TransferField = New VALRETIA.Framework.Interfaces.ITransferOptions.TransferField(Field)
+                            FieldEl.SourceElement = subEle
                             Select Case subEle
                                 Case "PROP"
                                     ElObj.GetElementPropValue(FieldEl, FormatProvider, FieldData)
@@ -180,11 +180,11 @@ Public Class SETransferElement
                                 Case "FILE"
                                     ElObj.GetElementFileValue(FieldEl, FormatProvider, FieldData)
                                 Case Else
-                                    logger.Warn("Unknown source element: " & DirectCast(Field, VALRETIA.Framework.Interfaces.ITransferOptions.SourceField).SourceElement)
+                                    logger.Warn("Unknown source element: " & Field.SourceElement)
                             End Select
                         End If
                     Else
-                        logger.Warn("Unknown source element: " & DirectCast(Field, VALRETIA.Framework.Interfaces.ITransferOptions.SourceField).SourceElement)
+                        logger.Warn("Unknown source element: " & Field.SourceElement)
                     End If
             End Select
         Catch ex As Exception
@@ -195,7 +195,7 @@ Public Class SETransferElement
     Friend Sub GetElementNodeValue(ByVal Field As VALRETIA.Framework.Interfaces.ITransferOptions.TransferField, ByVal FormatProvider As CultureInfo, ByRef FieldData As VALRETIA.Framework.Interfaces.ITransferOptions.TransferFieldData)
         ' Field names are matched in lower case, and each source has aliases, e.g. "id" and
         ' "elementid".
-        Select Case DirectCast(Field, VALRETIA.Framework.Interfaces.ITransferOptions.SourceField).SourceName.ToLower
+        Select Case Field.SourceName.ToLower
             Case "id", "elementid"
                 ' Returns the ID computed in the constructor from the first ID field.
                 FieldData.InValue = ID
@@ -204,14 +204,14 @@ Public Class SETransferElement
                 FieldData.InValue = Rev
                 FormatValue(FieldData, Field, FormatProvider)
             Case Else
-                logger.Warn("Unknown field in Element: " & DirectCast(Field, VALRETIA.Framework.Interfaces.ITransferOptions.SourceField).SourceName)
+                logger.Warn("Unknown field in Element: " & Field.SourceName)
                 FieldData.InValue = ""
                 FieldData.OutValue = ""
-                Throw New NotImplementedException(GetLocalString("Parse.UnkownElementField", "Unknown field in {0}: {1}", "Element", DirectCast(Field, VALRETIA.Framework.Interfaces.ITransferOptions.SourceField).SourceName))
+                Throw New NotImplementedException(GetLocalString("Parse.UnkownElementField", "Unknown field in {0}: {1}", "Element", Field.SourceName))
         End Select
     End Sub
     Friend Sub GetElementFileValue(ByVal Field As VALRETIA.Framework.Interfaces.ITransferOptions.TransferField, ByVal FormatProvider As CultureInfo, ByRef FieldData As VALRETIA.Framework.Interfaces.ITransferOptions.TransferFieldData)
-        Select Case DirectCast(Field, VALRETIA.Framework.Interfaces.ITransferOptions.SourceField).SourceName.ToLower
+        Select Case Field.SourceName.ToLower
             Case "name"
                 FieldData.InValue = Filename
                 FormatValue(FieldData, Field, FormatProvider)
@@ -222,10 +222,10 @@ Public Class SETransferElement
                 FieldData.InValue = FileNameOnly
                 FormatValue(FieldData, Field, FormatProvider)
             Case Else
-                logger.Warn("Unknown field in FILE: " & DirectCast(Field, VALRETIA.Framework.Interfaces.ITransferOptions.SourceField).SourceName)
+                logger.Warn("Unknown field in FILE: " & Field.SourceName)
                 FieldData.InValue = ""
                 FieldData.OutValue = ""
-                Throw New NotImplementedException(GetLocalString("Parse.UnkownElementField", "Unknown field in {0}: {1}", "FILE", DirectCast(Field, VALRETIA.Framework.Interfaces.ITransferOptions.SourceField).SourceName))
+                Throw New NotImplementedException(GetLocalString("Parse.UnkownElementField", "Unknown field in {0}: {1}", "FILE", Field.SourceName))
         End Select
     End Sub
     Friend Sub GetElementPropValue(ByVal Field As VALRETIA.Framework.Interfaces.ITransferOptions.TransferField, ByVal FormatProvider As CultureInfo, ByRef FieldData As VALRETIA.Framework.Interfaces.ITransferOptions.TransferFieldData)
@@ -234,18 +234,17 @@ Public Class SETransferElement
         Try
             ' Enum.Parse matches the enum member name case-sensitively. An unknown name and a
             ' failed property read both end as NotImplementedException.
-            PropID = [Enum].Parse(GetType(SEModelParser.ValidPropertyIDs), DirectCast(Field, VALRETIA.Framework.Interfaces.ITransferOptions.SourceField).SourceName)
+            PropID = [Enum].Parse(GetType(SEModelParser.ValidPropertyIDs), Field.SourceName)
             FieldData.InValue = VALRETIA.SolidEdge.Basic.SEProperties.GetDocPropertyByID(SEModelDoc, PropID, Value)
         Catch ex As Exception
-            logger.Warn("Unknown field in PROP: " & DirectCast(Field, VALRETIA.Framework.Interfaces.ITransferOptions.SourceField).SourceName)
+            logger.Warn("Unknown field in PROP: " & Field.SourceName)
             FieldData.InValue = ""
-            Throw New NotImplementedException(GetLocalString("Parse.UnkownElementField", "Unknown field in {0}: {1}", "PROP", DirectCast(Field, VALRETIA.Framework.Interfaces.ITransferOptions.SourceField).SourceName))
+            Throw New NotImplementedException(GetLocalString("Parse.UnkownElementField", "Unknown field in {0}: {1}", "PROP", Field.SourceName))
         End Try
         FormatValue(FieldData, Field, FormatProvider)
     End Sub
     Private Sub GetElementID(ByVal TrOptions As TransferOptions, ByVal FormatProvider As CultureInfo)
-        Dim FieldData As VALRETIA.Framework.Interfaces.ITransferOptions.TransferFieldData = Nothing
-        FieldData = New VALRETIA.Framework.Interfaces.ITransferOptions.TransferFieldData
+        Dim FieldData As New VALRETIA.Framework.Interfaces.ITransferOptions.TransferFieldData
         ' IDFields(0) fills ID and IDFields(1) fills Rev, so the options must hold at least two ID
         ' fields. Each read gets its own FieldData, so a failed Rev read leaves Rev empty.
         GetElementValue(TrOptions.IDFields(0), FormatProvider, FieldData)
@@ -256,18 +255,18 @@ Public Class SETransferElement
     End Sub
     Private Sub GetElementCustomPropValue(ByVal Field As VALRETIA.Framework.Interfaces.ITransferOptions.TransferField, ByVal FormatProvider As CultureInfo, ByRef FieldData As VALRETIA.Framework.Interfaces.ITransferOptions.TransferFieldData)
         Try
-            FieldData.InValue = VALRETIA.SolidEdge.Basic.SEProperties.GetDocCustomProperty(SEModelDoc, DirectCast(Field, VALRETIA.Framework.Interfaces.ITransferOptions.SourceField).SourceName)
+            FieldData.InValue = VALRETIA.SolidEdge.Basic.SEProperties.GetDocCustomProperty(SEModelDoc, Field.SourceName)
             ' An empty value is returned whether the property is missing or defined but empty. The
             ' existence test only decides the debug log.
             If FieldData.InValue = "" Then
-                If VALRETIA.SolidEdge.Basic.SEProperties.TestDocCustomPropertyExists(SEModelDoc, DirectCast(Field, VALRETIA.Framework.Interfaces.ITransferOptions.SourceField).SourceName) = False Then
-                    logger.DebugFormat("Property {0} in Custom properties not defined", DirectCast(Field, VALRETIA.Framework.Interfaces.ITransferOptions.SourceField).SourceName)
+                If VALRETIA.SolidEdge.Basic.SEProperties.TestDocCustomPropertyExists(SEModelDoc, Field.SourceName) = False Then
+                    logger.DebugFormat("Property {0} in Custom properties not defined", Field.SourceName)
                 End If
             End If
         Catch ex As Exception
-            logger.Warn("Unknown field in CPROP: " & DirectCast(Field, VALRETIA.Framework.Interfaces.ITransferOptions.SourceField).SourceName)
+            logger.Warn("Unknown field in CPROP: " & Field.SourceName)
             FieldData.InValue = ""
-            Throw New NotImplementedException(GetLocalString("Parse.UnkownElementField", "Unknown field in {0}: {1}", "CPROP", DirectCast(Field, VALRETIA.Framework.Interfaces.ITransferOptions.SourceField).SourceName))
+            Throw New NotImplementedException(GetLocalString("Parse.UnkownElementField", "Unknown field in {0}: {1}", "CPROP", Field.SourceName))
         End Try
         FormatValue(FieldData, Field, FormatProvider)
     End Sub
@@ -278,12 +277,12 @@ Public Class SETransferElement
         ' Both values are cleared first so every material branch that reads nothing returns "".
         FieldData.InValue = ""
         FieldData.OutValue = ""
-        Select Case DirectCast(Field, VALRETIA.Framework.Interfaces.ITransferOptions.SourceField).SourceName.ToLower
+        Select Case Field.SourceName.ToLower
             Case "name"
                 Dim Value As Object = Nothing
                 ' Read through late binding because the document is typed as the general framework
                 ' document.
-                CObj(_ModelDoc).GetGlobalParameter(CType(3, SolidEdgePart_VALRETIA.PartGlobalConstants), Value)
+                CObj(_ModelDoc).GetGlobalParameter(SolidEdgePart_VALRETIA.PartGlobalConstants.MaterialName, Value)
                 FieldData.InValue = Value.ToString
                 FormatValue(FieldData, Field, FormatProvider)
             Case "smplate"
@@ -303,7 +302,7 @@ Public Class SETransferElement
             Case "thickness"
                 If _ModelType = eSEModelType.Sheet Then
                     Dim thickness As Object = Nothing
-                    CObj(_ModelDoc).GetGlobalParameter(CType(4, SolidEdgePart_VALRETIA.SheetMetalGlobalConstants), thickness)
+                    CObj(_ModelDoc).GetGlobalParameter(SolidEdgePart_VALRETIA.SheetMetalGlobalConstants.SheetThickness, thickness)
                     If TypeOf thickness Is Double Then
                         ' The stored value is multiplied by 1000, e.g. 0.0015 becomes 1.5 and
                         ' formats as "1.5" with the default "#.#". A non-Double result leaves
@@ -312,10 +311,10 @@ Public Class SETransferElement
                     End If
                 End If
             Case Else
-                logger.Warn("Unknown field in MAT: " & DirectCast(Field, VALRETIA.Framework.Interfaces.ITransferOptions.SourceField).SourceName)
+                logger.Warn("Unknown field in MAT: " & Field.SourceName)
                 FieldData.InValue = ""
                 FieldData.OutValue = ""
-                Throw New NotImplementedException(GetLocalString("Parse.UnkownElementField", "Unknown field in {0}: {1}", "MAT", DirectCast(Field, VALRETIA.Framework.Interfaces.ITransferOptions.SourceField).SourceName))
+                Throw New NotImplementedException(GetLocalString("Parse.UnkownElementField", "Unknown field in {0}: {1}", "MAT", Field.SourceName))
         End Select
     End Sub
 #End Region
@@ -323,7 +322,7 @@ Public Class SETransferElement
 #Region "GetStructureValue"
 
     Private Sub GetBomLineValue(ByVal BLOccInfo As OccInfo, ByVal Field As VALRETIA.Framework.Interfaces.ITransferOptions.TransferField, ByVal FormatProvider As CultureInfo, ByRef FieldData As VALRETIA.Framework.Interfaces.ITransferOptions.TransferFieldData)
-        Select Case DirectCast(Field, VALRETIA.Framework.Interfaces.ITransferOptions.SourceField).SourceName.ToLower
+        Select Case Field.SourceName.ToLower
             Case "quantity"
                 ' The quantity is formatted as a number regardless of the field's SourceType.
                 FormatValue(BLOccInfo.QuantityValue, FieldData, Field, FormatProvider)
@@ -341,10 +340,10 @@ Public Class SETransferElement
                 FieldData.InValue = ElObj.Rev
                 FormatValue(FieldData, Field, FormatProvider)
             Case Else
-                logger.Warn("Unknown field in BL: " & DirectCast(Field, VALRETIA.Framework.Interfaces.ITransferOptions.SourceField).SourceName)
+                logger.Warn("Unknown field in BL: " & Field.SourceName)
                 FieldData.InValue = ""
                 FieldData.OutValue = ""
-                Throw New NotImplementedException(GetLocalString("Parse.UnkownElementField", "Unknown field in {0}: {1}", "BL", DirectCast(Field, VALRETIA.Framework.Interfaces.ITransferOptions.SourceField).SourceName))
+                Throw New NotImplementedException(GetLocalString("Parse.UnkownElementField", "Unknown field in {0}: {1}", "BL", Field.SourceName))
 
         End Select
     End Sub
@@ -352,7 +351,7 @@ Public Class SETransferElement
         ' The parent element is resolved before the field name is checked, so it is needed even
         ' for unknown names.
         Dim ElObj As SETransferElement = BLOccInfo.Parent.OccElement.TransferElement
-        Select Case DirectCast(Field, VALRETIA.Framework.Interfaces.ITransferOptions.SourceField).SourceName.ToLower
+        Select Case Field.SourceName.ToLower
             Case "id", "elementid"
                 ' ID and Rev of the parent are the values computed when the parent's element was
                 ' built.
@@ -362,10 +361,10 @@ Public Class SETransferElement
                 FieldData.InValue = ElObj.Rev
                 FormatValue(FieldData, Field, FormatProvider)
             Case Else
-                logger.Warn("Unknown field in Element: " & DirectCast(Field, VALRETIA.Framework.Interfaces.ITransferOptions.SourceField).SourceName)
+                logger.Warn("Unknown field in Element: " & Field.SourceName)
                 FieldData.InValue = ""
                 FieldData.OutValue = ""
-                Throw New NotImplementedException(GetLocalString("Parse.UnkownElementField", "Unknown field in {0}: {1}", "Element", DirectCast(Field, VALRETIA.Framework.Interfaces.ITransferOptions.SourceField).SourceName))
+                Throw New NotImplementedException(GetLocalString("Parse.UnkownElementField", "Unknown field in {0}: {1}", "Element", Field.SourceName))
         End Select
     End Sub
 #End Region
@@ -377,7 +376,7 @@ Public Class SETransferElement
             ' A Nothing input is treated as "" so the string, date and lookup branches never see
             ' Nothing.
             If .InValue Is Nothing Then .InValue = ""
-            Select Case DirectCast(Field, VALRETIA.Framework.Interfaces.ITransferOptions.SourceField).SourceType.ToLower
+            Select Case Field.SourceType.ToLower
                 Case "", "string" ' Pas de format
                     If Field.TargetFormat = "" Then
                         .OutValue = .InValue
@@ -437,11 +436,11 @@ Public Class SETransferElement
                         End If
                     End If
                 Case Else
-                    logger.Warn("Unknown value type: " & DirectCast(Field, VALRETIA.Framework.Interfaces.ITransferOptions.SourceField).SourceType)
+                    logger.Warn("Unknown value type: " & Field.SourceType)
 
                     ' An unknown SourceType is reported as an error for this field. The caller's
                     ' catch logs it.
-                    Throw New NotImplementedException(GetLocalString("Parse.UnkownFormat", "Unknown Format in {0}: {1}", Field.Name, DirectCast(Field, VALRETIA.Framework.Interfaces.ITransferOptions.SourceField).SourceType))
+                    Throw New NotImplementedException(GetLocalString("Parse.UnkownFormat", "Unknown Format in {0}: {1}", Field.Name, Field.SourceType))
             End Select
         End With
     End Sub
