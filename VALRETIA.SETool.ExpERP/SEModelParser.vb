@@ -245,8 +245,7 @@ Public Class SEModelParser
         ' built in InitClass.
         logger.Debug(String.Format("Read data from {0}, {1} fields", Item.ID, _TrOptions.ElementFields.Count))
         For Each fld In _TrOptions.ElementFields
-            Dim fldData = New ITransferOptions.TransferFieldData With {.FieldID = fld.FieldID}
-            fldDat = fldData
+            fldDat = New ITransferOptions.TransferFieldData With {.FieldID = fld.FieldID}
             CType(Item, SETransferElement).GetElementValue(fld, _FormatProvider, fldDat)
             ' ErrText keeps the first error seen; later errors are not copied over it.
             If ErrText = "" Then ErrText = CType(Item, SETransferElement).ErrorText
@@ -350,16 +349,16 @@ Public Class SEModelParser
 
         ' separate the lists into parts for the different targets
         Dim sb As New StringBuilder
-        Dim ss As String
+        Dim sourceElement As String
         For Each fld As ITransferOptions.TransferField In _TrOptions.ElementFields
             ' ToUpper makes the configured source name match the upper-case tables regardless
-            ' of case; a field that is not a SourceField throws here.
-            ss = CType(fld, ITransferOptions.SourceField).SourceElement.ToUpper
-            If ss = _SrcNodeElements(0) Then
+            ' of case.
+            sourceElement = fld.SourceElement.ToUpper
+            If sourceElement = _SrcNodeElements(0) Then
                 _FileFields.Add(fld)
-            ElseIf ss = _SrcNodeElements(1) OrElse ss = _SrcNodeElements(2) Then
+            ElseIf sourceElement = _SrcNodeElements(1) OrElse sourceElement = _SrcNodeElements(2) Then
                 _PropertyFields.Add(fld)
-            ElseIf ss = _SrcNodeElements(3) Then
+            ElseIf sourceElement = _SrcNodeElements(3) Then
                 _MaterialFields.Add(fld)
             End If
             sb.Append(fld.ToString)
@@ -371,10 +370,10 @@ Public Class SEModelParser
             ' Structure fields with source FILE become line fields and PROP become parent
             ' fields; any other source, including the BL and PARENT names, lands in neither
             ' list.
-            ss = CType(fld, ITransferOptions.SourceField).SourceElement.ToUpper
-            If ss = _SrcNodeElements(0) Then
+            sourceElement = fld.SourceElement.ToUpper
+            If sourceElement = _SrcNodeElements(0) Then
                 _BOMLineFields.Add(fld)
-            ElseIf ss = _SrcNodeElements(1) Then
+            ElseIf sourceElement = _SrcNodeElements(1) Then
                 _BOMParentFields.Add(fld)
             End If
             sb.Append(fld.ToString)
@@ -393,8 +392,7 @@ Public Class SEModelParser
         ' An exception in one field keeps that field's entry and its text, so the line keeps one
         ' entry per structure field.
         For Each fld As ITransferOptions.TransferField In _TrOptions.StructureFields
-            Dim fldData = New ITransferOptions.TransferFieldData With {.FieldID = fld.FieldID}
-            Dim fldDat As ITransferOptions.TransferFieldData = fldData
+            Dim fldDat As New ITransferOptions.TransferFieldData With {.FieldID = fld.FieldID}
             Try
                 LineOccInfo.OccElement.TransferElement.GetStructureValue(LineOccInfo, fld, FormatProvider, fldDat)
                 ' move error text 
