@@ -1,7 +1,6 @@
 Imports SolidEdgeDraft_VALRETIA
 Imports log4net
 Imports VALRETIA.SETool.Framework
-Imports VALRETIA.SE
 
 Partial Public Class Form1
 

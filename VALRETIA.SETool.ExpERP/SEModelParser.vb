@@ -1,8 +1,6 @@
 Imports System.Text
 Imports VALRETIA.Framework.Interfaces
-Imports VALRETIA.SEParts
 Imports SolidEdgeAssembly_VALRETIA
-Imports interop.SolidEdgePart_VALRETIA
 Imports log4net
 Imports System.Globalization
 
