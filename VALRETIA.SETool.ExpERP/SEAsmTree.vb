@@ -144,7 +144,6 @@ Friend Class SEAsmTree
       ' The top is level 0 and each call adds one, so direct children are level 1. A top
       ' holding a subassembly that holds parts gives LevelCount 2.
       Const Level As Integer = 0
-      Dim ParentPath As String = ""
       _NodeDict.Clear()
       _UniqueAsmTopDownList.Clear()
       _AsmOccCount = 0
@@ -171,20 +170,16 @@ Friend Class SEAsmTree
    Private Function TraverseOccurrences(ByVal ThisOccurrences As Occurrences, ByVal Level As Integer, ByVal ParentInfo As OccInfo) As Boolean
       Dim Op1 As OccActionDel
       Dim Op2 As OccActionObjDel
-      Dim Ok, NodeFound, DocumentFound As Boolean
+      Dim Ok As Boolean
       Dim NextOccInfo As OccInfo
       Dim NextDocument As AssemblyDocument
       Dim NextOccurrences As Occurrences = Nothing
       Dim ThisOccurrence As Occurrence = Nothing
       NextDocument = Nothing
-      Dim ParentPath As String
       Dim NodeFirstFound As Boolean = False
-      DocumentFound = False
       Level += 1
       Ok = True
       If Level > _Levels Then _Levels = Level
-      '
-      ParentPath = ParentInfo.OccPath & "/" & ParentInfo.OccName
       '
       For Each ThisOccurrence In ThisOccurrences
          'Byval the flag since it might be changed
@@ -314,15 +309,11 @@ Friend Class SEAsmTree
                                            ByVal Level As Integer, ByVal ParentInfo As OccInfo) As Boolean
       Dim Op1 As OccActionDel
       Dim Op2 As OccActionObjDel
-      Dim Ok, NodeFound, DocumentFound As Boolean
+      Dim Ok As Boolean
       Dim NextOccInfo As OccInfo
-      Dim NextDocument As AssemblyDocument
       Dim NextOccurrences As SubOccurrences = Nothing
       Dim ThisOccurrence As SubOccurrence = Nothing
-      NextDocument = Nothing
-      Dim ParentPath As String
       Dim NodeFirstFound As Boolean = False
-      DocumentFound = False
       Level += 1
       Ok = True
       If Level > _Levels Then _Levels = Level
@@ -333,7 +324,6 @@ Friend Class SEAsmTree
          NextOccurrences = ThisSubOccurrence.SubOccurrences
       End If
       '
-      ParentPath = ParentInfo.OccPath & "/" & ParentInfo.OccName
       For Each ThisOccurrence In NextOccurrences
          'Byval the flag since it might be changed
          Dim WorkVisitEachNode As Boolean = VisitEachNode
