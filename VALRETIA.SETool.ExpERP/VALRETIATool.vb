@@ -60,13 +60,13 @@ Public Class VALRETIATool
     Private Shared Sub WriteOutput(ByVal Parser As SEModelParser)
         Dim result As Integer
         Dim formatter As New TransferOutputFormatter
-        Dim written As Boolean = formatter.InitOutput(MyOptions.PrefsOutput, parser) AndAlso
-                                 formatter.WriteNodes(parser.TConfig, parser) AndAlso formatter.WriteBom(parser.TConfig, parser)
+        Dim written As Boolean = formatter.InitOutput(MyOptions.PrefsOutput, Parser) AndAlso
+                                 formatter.WriteNodes(Parser.TConfig, Parser) AndAlso formatter.WriteBom(Parser.TConfig, Parser)
         written = formatter.FinalizeOuput() AndAlso written
         If Not written Then
             ShowMessage(formatter.ErrText)
-        ElseIf Not String.IsNullOrEmpty(parser.ErrText) Then
-            ShowMessage(parser.ErrText)
+        ElseIf Not String.IsNullOrEmpty(Parser.ErrText) Then
+            ShowMessage(Parser.ErrText)
         ElseIf MyOptions.PrefsOutput.ShowReadyMessage Then
             ShowMessage(MyNls.GetNLString("Cmd1.ExportReady", result, MyOptions.PrefsOutput.TargetPath))
         End If
